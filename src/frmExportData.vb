@@ -36,7 +36,7 @@ Public Class frmExportData
     Public Function CheckForInternetConnection() As Boolean
         Try
             Using client = New WebClient()
-                Using stream = client.OpenRead("http://www.google.com")
+                Using stream = client.OpenRead(gCheckUrl)
                     Return True
                 End Using
             End Using
@@ -201,8 +201,8 @@ Public Class frmExportData
         ' This is a process-wide setting: a server certificate is accepted only when no policy
         ' errors are reported.
         System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf frmExportData.ValidateRemoteCertificate)
-        murldt = "https://connect.liveconnect.in/backend/web/lclo/getldate?idx=100&res_format=1&c2code=" & gBranchCode
-        murl = "https://connect.liveconnect.in/backend/web/lclo/upload?idx=100&res_format=1&c2code=" & gBranchCode
+        murldt = gApiUrl & "/backend/web/lclo/getldate?idx=100&res_format=1&c2code=" & gBranchCode
+        murl = gApiUrl & "/backend/web/lclo/upload?idx=100&res_format=1&c2code=" & gBranchCode
         mUrlItemCreate = murl & "&type=item&provider=ES"
         mUrlItemStock = murl & "&type=stock&provider=ES"
         mUrlCustomerCreate = murl & "&type=customer&provider=ES"

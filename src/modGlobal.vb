@@ -10,6 +10,9 @@ Public Module modGlobal
     Public gAppName As String
     Public gInterval As Integer
     Public gBranchCode As String
+    ' The ordering platform, and the page whose opening proves the internet connection.
+    Public gApiUrl As String = If(Environ("CSQUARE_URL") = "", "https://connect.liveconnect.in", Environ("CSQUARE_URL"))
+    Public gCheckUrl As String = If(Environ("CSQUARE_CHECK_URL") = "", "http://www.google.com", Environ("CSQUARE_CHECK_URL"))
 
     Public Sub Main()
         Application.Run(New frmExportData)
