@@ -803,7 +803,7 @@ Public Class frmExportData
         dr.Close()
         ' mCond stays Nothing unless the tradename matches; concatenating Nothing adds an empty
         ' string. Single quotes in the branch code are doubled so the literal stays intact.
-        If Microsoft.VisualBasic.Left(mTradename, 6) = "CYNODEX" Then
+        If Microsoft.VisualBasic.Left(mTradename, 7) = "CYNODEX" Then
             mCond = " and a.branchcode = '" & Replace(mBranchcode, "'", "''") & "'"
         End If
         ' The count uses the same filter as the temp table built below, so the page count matches
