@@ -200,8 +200,8 @@ Public Module SqlServer
                 If lNull Then Return
                 ' Sign, then the unscaled value as a 16-byte little-endian integer.
                 Dim lUnscaled = New BigInteger(CDec(lValue) * CDec(10 ^ lScale))
-                Dim lDigits(15) As Byte
-                Array.Copy(BigInteger.Abs(lUnscaled).ToByteArray(), lDigits, Math.Min(16, BigInteger.Abs(lUnscaled).ToByteArray().Length))
+                Dim lMagnitude = BigInteger.Abs(lUnscaled).ToByteArray(), lDigits(15) As Byte
+                Array.Copy(lMagnitude, lDigits, Math.Min(16, lMagnitude.Length))
                 w.Write(CByte(If(lUnscaled.Sign < 0, 0, 1)))
                 w.Write(lDigits)
             Case Else
