@@ -105,7 +105,9 @@ Public Class frmExportData
     End Function
 
     Private Sub frmExportData_Activated(sender As Object, e As EventArgs) Handles Me.Activated
-        ' Every activation sends the form back to the tray through the Resize handler.
+        ' The first activation sends the form to the tray through the Resize handler. Later ones,
+        ' from the tray icon or ProgramStop, leave it shown.
+        RemoveHandler Activated, AddressOf frmExportData_Activated
         WindowState = FormWindowState.Minimized
         frmExportData_Resize(sender, e)
     End Sub
@@ -135,10 +137,10 @@ Public Class frmExportData
         Try
 
             Dim processes As Process()
-            ' The list includes this process, so the first entry killed may be this one.
+            ' The list includes this process and any other running copy; only this one is killed.
             processes = Process.GetProcessesByName(gAppName)
             If processes.Length > 0 Then
-                processes(0).Kill()
+                Process.GetCurrentProcess.Kill()
             End If
         Catch ex As Exception
         End Try
@@ -443,7 +445,8 @@ Public Class frmExportData
         ' Stock is rebuilt on every run from FIFO rows with a non-zero balance, grouped per item,
         ' batch, expiry, mrp and srate. The drop above clears the previous run's table; its
         ' failure is ignored when no table exists.
-        gda.InsertUpdateDeleteRecord("select itemc,batch,sum(convert(decimal(18,0),BQty)) as BQty,Expiry,sum(convert(decimal(18,2),mrp)) as mrp,sum(convert(decimal(18,2),srate)) as srate into zzTmpC2Fifo from FIFO with (nolock) where BQty <> 0  group by itemc,batch,Expiry,mrp,Srate ", 0)
+        gda.InsertUpdateDeleteRecord("select itemc,batch,sum(convert(decimal(18,0),BQty)) as BQty,Expiry,convert(decimal(18,2),mrp) as mrp,convert(decimal(18,2),srate) as srate into zzTmpC2Fifo from FIFO with (nolock) where BQty <> 0  group by itemc,batch,Expiry,mrp,Srate ", 0)
+        gda.InsertUpdateDeleteRecord("update zzTmpC2Fifo set batch = REPLACE(REPLACE(batch,'""','`'),'\','`')", 0)
         mTotalRecord = gda.GetRecordsCount("select Count(*) from zzTmpC2Fifo")
         ' The Double quotient is rounded to an Integer, and the If below raises it to a ceiling.
         ' Example: 1234 rows / 500 = 2.468, which rounds to 2; 2 < 2.468, so there are 3 pages.
@@ -477,7 +480,7 @@ Public Class frmExportData
                         mCode = dr("code").ToString
                         mBatch = dr("batch").ToString
                         mStockid = dr("BQty").ToString
-                        If dr("expiry") <> "" Then
+                        If dr("expiry").ToString <> "" Then
                             ' The year comes from the last two characters and the month from the
                             ' first two, with the day fixed at 01. Example: an expiry starting
                             ' with 08 and ending with 27 becomes 2027-08-01. An empty expiry is
@@ -488,12 +491,12 @@ Public Class frmExportData
                         End If
                         mMrp = IIf(IsDBNull(dr("mrp")), 0, dr("mrp")).ToString.Trim
                         mPtr = IIf(IsDBNull(dr("srate")), 0, dr("srate")).ToString.Trim
-                        LTime = Format(Now.AddDays(-1), "yyyy-MM-dd hh:mm:ss")
+                        LTime = Format(Now.AddDays(-1), "yyyy-MM-dd HH:mm:ss")
                         mPage = dr("Recid").ToString
 
                         ' Values are placed into the JSON text without escaping. A double quote or
-                        ' backslash in a value would break the payload. This is why the source
-                        ' columns in the temp table have those characters replaced with a backtick
+                        ' backslash in a value would break the payload. This is why the batch
+                        ' column in the temp table has those characters replaced with a backtick
                         ' first.
                         mJsonStr = mJsonStr & "{""itmCode"": """ & mCode & """,""batchNo"": """ & mBatch & """,""balQty"": """ & mStockid & """,""expDate"": """ & mExpiry & """,""mrp"": """ & mMrp & """,""ptr"": """ & mPtr & """,""ltime"": """ & LTime & """},"
                     End While
@@ -585,7 +588,7 @@ Public Class frmExportData
                 mJsonStr = ""
                 mScheme = ""
                 mStrsql = "select Top " & mPagingCount & " i.code,i.name,i.trimname,Convert(decimal(18,0),i.clqty) as clqty,i.Pack,i.Pic,i.Box,i.ItCase,i.unit," & _
-                "i.Mrp,i.Srate,i.Flag,i.status,i.Margin,c.name as compname,i.minqty,i.maxqty,i.Substitute,cg.code as grpcode,cg.name as grpname,i.saltcode," & _
+                "i.Mrp,i.Srate,i.Flag,i.status,i.Margin,i.compname,i.minqty,i.maxqty,i.Substitute,cg.code as grpcode,cg.name as grpname,i.saltcode," & _
         " case when i.VAT = 4 then 5.50 else case when i.VAT = 12.50 then 14.50 else Convert(decimal(18,2),i.VAT) end end as VatPer,i.Barcode,i.compcode,i.vdt,isnull(s1.Name,'') as s1n,isnull(i.Strength,'') as Strength,isnull(s2.Name,'') as s2n,isnull(i.Strength1,'') as Strength1," & _
      " isnull(s3.Name,'') as s3n,isnull(i.Strength2,'') as Strength2,isnull(s4.Name,'') as s4n,isnull(i.Strength3,'') as Strength3,isnull(s5.Name,'') as s5n,isnull(i.Strength4,'') as Strength4,isnull(s6.Name,'') as s6n," & _
      " isnull(i.Strength5,'') as Strength5,case when i.sscm1 = 0 and i.sscm2 = 0 then '' else convert(varchar,i.sscm1) + ' + ' +  CONVERT(varchar,i.sscm2) end as Scheme,i.FDisp,r.row+i.location as rackCode,i.status " & _
@@ -601,7 +604,7 @@ Public Class frmExportData
                         mItemC = dr("code").ToString
 
                         ' An item with status "*" is sent with "*" before its name.
-                        If dr("status") = "*" Then
+                        If dr("status").ToString = "*" Then
                             mTrimname = "*" & dr("name").ToString
                         Else
                             mTrimname = dr("name").ToString
@@ -616,13 +619,13 @@ Public Class frmExportData
                         mSchemeParts = IIf(IsDBNull(dr("Scheme")), "", dr("Scheme")).ToString.Trim
                         mCompCode = dr("compcode").ToString
                         mVDt = IIf(IsDBNull(dr("vdt")), "", dr("vdt")).ToString.Trim
-                        mVDt = Format$(CDate(dr("vdt")), "yyyy-MM-dd hh:mm:ss")
+                        If mVDt <> "" Then mVDt = Format$(CDate(dr("vdt")), "yyyy-MM-dd HH:mm:ss")
                         mItemPic = IIf(IsDBNull(dr("Pic")), "", dr("Pic")).ToString.Trim
                         mBoxC = IIf(IsDBNull(dr("Box")), 0, dr("Box")).ToString.Trim
                         mMinQty = IIf(IsDBNull(dr("MinQty")), 0, dr("MinQty")).ToString.Trim
                         mMaxQty = IIf(IsDBNull(dr("MaxQty")), 0, dr("MaxQty")).ToString.Trim
 
-                        LDate = Format(Now.AddDays(-1), "yyyy-MM-dd hh:mm:ss")
+                        LDate = Format(Now.AddDays(-1), "yyyy-MM-dd HH:mm:ss")
                         mGrp = IIf(IsDBNull(dr("grpcode")), 0, dr("grpcode")).ToString.Trim
                         mGroup = If(IsDBNull(dr("grpname")), "", NameFilter(CStr(dr("grpname"))).ToString.Trim)
                         msubs = IIf(IsDBNull(dr("Substitute")), "", dr("Substitute")).ToString.Trim
@@ -898,7 +901,7 @@ Public Class frmExportData
                                          IIf(IsDBNull(dr("telephone")), "", dr("telephone")).ToString.Trim, _
                                          IIf(IsDBNull(dr("telephone1")), "", dr("telephone1")).ToString.Trim, _
                                          IIf(IsDBNull(dr("mobile")), "", dr("mobile")).ToString.Trim, _
-                                         Format$(Now, "yyyy-MM-dd hh:mm:ss"), _
+                                         Format$(Now, "yyyy-MM-dd HH:mm:ss"), _
                                          IIf(IsDBNull(dr("OpDate")), "", dr("OpDate")).ToString.Trim, _
                                          IIf(IsDBNull(dr("maxbillamt")), 0, dr("maxbillamt")).ToString.Trim, _
                                          IIf(IsDBNull(dr("maxitems")), "", dr("maxitems")).ToString.Trim, _

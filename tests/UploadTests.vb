@@ -10,8 +10,9 @@ Public Class UploadTests
         UseServer("B01")
         Seed(Company, "insert into Salt values (1,'Paracetamol'),(2,'Caffeine')",
              "insert into item (code,name,status,VAT,compcode,vdt,sscm1,sscm2,saltcode,saltcode1,Strength,Strength1) values " &
-             "(101,'Crocin','*',4,1,'2026-01-02',1,2,1,2,'500mg','30mg'),(102,'Orphan','',0,9,'2026-01-02',0,0,0,0,'','')",
-             "insert into FIFO values (101,'B1',10,'08/27',12.5,10),(101,'B2',0,'09/27',12.5,10)",
+             "(101,'Crocin','*',4,1,'2026-01-02',1,2,1,2,'500mg','30mg'),(102,'Orphan','',0,9,'2026-01-02',0,0,0,0,'','')," &
+             "(103,'No status',null,0,1,'2026-01-02',0,0,0,0,'',''),(104,'No date','',0,1,null,0,0,0,0,'','')",
+             "insert into FIFO values (101,'B1',10,'08/27',12.5,10),(101,'B1',5,'08/27',12.5,10),(101,'B2',0,'09/27',12.5,10),(103,'B3',4,null,1,1)",
              "insert into acm (code,altercode,name,slcd) values (101,'C101','Shop','CL'),(102,'S102','Supplier','SU')")
         Dim lForm = OpenForm()
         RunUpload(lForm)
@@ -25,10 +26,17 @@ Public Class UploadTests
         Assert.Equal("5.50", CStr(lCrocin("taxRate")))
         ' An item without a company row is never sent.
         Assert.DoesNotContain(lItems, Function(i) CStr(i("itmCode")) = "102")
+        ' A null status or creation date stops neither the item nor those after it.
+        Assert.Equal("No status", CStr(lItems.Single(Function(i) CStr(i("itmCode")) = "103")("itmName")))
+        Assert.Equal("", CStr(lItems.Single(Function(i) CStr(i("itmCode")) = "104")("createDate")))
         Assert.True(File.Exists(ErrLog("ItemjsonFiles_1.txt")))
         Dim lStock = Received("B01", "stock").Where(Function(s) CStr(s("itmCode")) = "101")
         Assert.Equal("B1", CStr(lStock.Single()("batchNo")))
         Assert.Equal("2027-08-01", CStr(lStock.Single()("expDate")))
+        ' Two FIFO rows of one batch add their quantities, not their prices.
+        Assert.Equal("15", CStr(lStock.Single()("balQty")))
+        Assert.Equal("12.50", CStr(lStock.Single()("mrp")))
+        Assert.Equal("", CStr(Received("B01", "stock").Single(Function(s) CStr(s("itmCode")) = "103")("expDate")))
         Dim lCustomers = Received("B01", "customer")
         Assert.Contains(lCustomers, Function(c) CStr(c("code")) = "C101")
         Assert.DoesNotContain(lCustomers, Function(c) CStr(c("code")) = "S102")
