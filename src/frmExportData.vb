@@ -350,7 +350,7 @@ Public Class frmExportData
 
         ' Items go first. BranchCode and TRADENAME are read before CreateCustomer, which uses them
         ' to build its branch filter. Stock is sent last.
-        GetLastUpdatededDate("Item")
+        GetLastUpdatedDate("Item")
         CreateItems()
 
         dr = gda.GetRecords("select BranchCode from control")
@@ -367,10 +367,10 @@ Public Class frmExportData
         End If
         dr.Close()
 
-        GetLastUpdatededDate("Customer")
+        GetLastUpdatedDate("Customer")
         CreateCustomer()
 
-        GetLastUpdatededDate("Stock")
+        GetLastUpdatedDate("Stock")
         UpdateItemStock()
 
         ' This resets the flag set by the Full Upload button, so the next timed run starts with it
@@ -381,7 +381,7 @@ Public Class frmExportData
         End If
     End Sub
 
-    Private Sub GetLastUpdatededDate(ByVal lFlag As String)
+    Private Sub GetLastUpdatedDate(ByVal lFlag As String)
         Dim lrurlDt As String = ""
         Try
             ' Without a connection, mLastUpdatedDate keeps its value from the previous call.
