@@ -426,8 +426,8 @@ Public Class frmExportData
         Dim mPagingCount As Integer = 500
         Dim mTotalRecord, mPageCount As Integer
         Dim mBatch, LTime As String
-        Dim mPage As Integer = 0
-        Dim mStockid As String
+        Dim mLastRecid As Integer = 0
+        Dim mBalQty As String
         Dim mExpiry, mMrp, mPtr As String
         Dim mCode As Object
         Try
@@ -459,9 +459,9 @@ Public Class frmExportData
         If mTotalRecord = 0 Then
             Exit Sub
         End If
-        ' The identity column is added after SELECT INTO, so Recid numbers the rows from 1. mPage
-        ' keeps the last Recid read, and each page asks for Recid above it. That keeps pages from
-        ' overlapping.
+        ' The identity column is added after SELECT INTO, so Recid numbers the rows from 1.
+        ' mLastRecid keeps the last Recid read, and each page asks for Recid above it. That keeps
+        ' pages from overlapping.
         gda.InsertUpdateDeleteRecord("alter table zzTmpC2Fifo add Recid integer identity", 0)
         Try
             BackgroundWorker1.ReportProgress(mPageCount)
@@ -471,7 +471,7 @@ Public Class frmExportData
                 BackgroundWorker1.ReportProgress(100.0 / mPageCount * i)
                 ' Each page starts after the last Recid of the previous page. The first page
                 ' starts after 0.
-                mStrsql = "select Top " & mPagingCount & " Recid,itemc as code,batch,BQty,Expiry,mrp,srate from zzTmpC2Fifo where Recid >" & mPage & " order by Recid"
+                mStrsql = "select Top " & mPagingCount & " Recid,itemc as code,batch,BQty,Expiry,mrp,srate from zzTmpC2Fifo where Recid >" & mLastRecid & " order by Recid"
                 mJsonStr = ""
 
                 dr = gda.GetRecords(mStrsql)
@@ -479,7 +479,7 @@ Public Class frmExportData
                     While dr.Read
                         mCode = dr("code").ToString
                         mBatch = dr("batch").ToString
-                        mStockid = dr("BQty").ToString
+                        mBalQty = dr("BQty").ToString
                         If dr("expiry").ToString <> "" Then
                             ' The year comes from the last two characters and the month from the
                             ' first two, with the day fixed at 01. Example: an expiry starting
@@ -492,13 +492,13 @@ Public Class frmExportData
                         mMrp = IIf(IsDBNull(dr("mrp")), 0, dr("mrp")).ToString.Trim
                         mPtr = IIf(IsDBNull(dr("srate")), 0, dr("srate")).ToString.Trim
                         LTime = Format(Now.AddDays(-1), "yyyy-MM-dd HH:mm:ss")
-                        mPage = dr("Recid").ToString
+                        mLastRecid = dr("Recid").ToString
 
                         ' Values are placed into the JSON text without escaping. A double quote or
                         ' backslash in a value would break the payload. This is why the batch
                         ' column in the temp table has those characters replaced with a backtick
                         ' first.
-                        mJsonStr = mJsonStr & "{""itmCode"": """ & mCode & """,""batchNo"": """ & mBatch & """,""balQty"": """ & mStockid & """,""expDate"": """ & mExpiry & """,""mrp"": """ & mMrp & """,""ptr"": """ & mPtr & """,""ltime"": """ & LTime & """},"
+                        mJsonStr = mJsonStr & "{""itmCode"": """ & mCode & """,""batchNo"": """ & mBatch & """,""balQty"": """ & mBalQty & """,""expDate"": """ & mExpiry & """,""mrp"": """ & mMrp & """,""ptr"": """ & mPtr & """,""ltime"": """ & LTime & """},"
                     End While
                     If mJsonStr <> "" Then
                         ' Removes the comma after the last object before the list is wrapped.
@@ -532,7 +532,7 @@ Public Class frmExportData
         Dim mActiveFlag As String
         Dim mSchemeParts, mScheme As String
         Dim mVDt As String
-        Dim mItemPackName, LDate, mVat, mItemC2, mItemC3 As String
+        Dim mContName, LDate, mVat, mDpcoFlag, mLockFlag As String
         Dim mGrp, mGroup, msubs, mLocation As String
         Dim mSrate As String
         Dim mCompName, mCompCode, mItemPic, mBoxC As String
@@ -630,36 +630,36 @@ Public Class frmExportData
                         mGroup = If(IsDBNull(dr("grpname")), "", NameFilter(CStr(dr("grpname"))).ToString.Trim)
                         msubs = IIf(IsDBNull(dr("Substitute")), "", dr("Substitute")).ToString.Trim
                         mLocation = IIf(IsDBNull(dr("rackCode")), "", dr("rackCode")).ToString.Trim
-                        mItemC2 = "0"
-                        mItemC3 = "0"
+                        mDpcoFlag = "0"
+                        mLockFlag = "0"
                         ' contName joins up to six salt names, each with its strength in brackets,
                         ' using "+". Example: Paracetamol with 500mg and Caffeine with 30mg gives
                         ' "Paracetamol [500mg]+Caffeine [30mg]". Empty slots add only a space,
                         ' which the Trim below removes.
-                        mItemPackName = IIf(IsDBNull(dr("s1n")), "", dr("s1n")) & " " & IIf(IsDBNull(dr("Strength")) Or dr("Strength") = "", "", "[" & dr("Strength") & "]")
-                        mItemPackName = IIf(mItemPackName = "", "", mItemPackName) & _
+                        mContName = IIf(IsDBNull(dr("s1n")), "", dr("s1n")) & " " & IIf(IsDBNull(dr("Strength")) Or dr("Strength") = "", "", "[" & dr("Strength") & "]")
+                        mContName = IIf(mContName = "", "", mContName) & _
                         IIf(IsDBNull(dr("s2n")) Or dr("s2n").ToString.Trim = "", "", "+" & dr("s2n")) & " " & _
                         IIf(IsDBNull(dr("Strength1")) Or dr("Strength1").ToString.Trim = "", "", "[" & dr("Strength1") & "]")
-                        mItemPackName = IIf(mItemPackName = "", "", mItemPackName) & _
+                        mContName = IIf(mContName = "", "", mContName) & _
                         IIf(IsDBNull(dr("s3n")) Or dr("s3n").ToString.Trim = "", "", "+" & dr("s3n")) & " " & _
                         IIf(IsDBNull(dr("Strength2")) Or dr("Strength2").ToString.Trim = "", "", "[" & dr("Strength2") & "]")
-                        mItemPackName = IIf(mItemPackName = "", "", mItemPackName) & _
+                        mContName = IIf(mContName = "", "", mContName) & _
                         IIf(IsDBNull(dr("s4n")) Or dr("s4n").ToString.Trim = "", "", "+" & dr("s4n")) & " " & _
                         IIf(IsDBNull(dr("Strength3")) Or dr("Strength3").ToString.Trim = "", "", "[" & dr("Strength3") & "]")
-                        mItemPackName = IIf(mItemPackName = "", "", mItemPackName) & _
+                        mContName = IIf(mContName = "", "", mContName) & _
                         IIf(IsDBNull(dr("s5n")) Or dr("s5n").ToString.Trim = "", "", "+" & dr("s5n")) & " " & _
                         IIf(IsDBNull(dr("Strength4")) Or dr("Strength4").ToString.Trim = "", "", "[" & dr("Strength4") & "]")
-                        mItemPackName = IIf(mItemPackName = "", "", mItemPackName) & _
+                        mContName = IIf(mContName = "", "", mContName) & _
                         IIf(IsDBNull(dr("s6n")) Or dr("s6n").ToString.Trim = "", "", "+" & dr("s6n")) & " " & _
                         IIf(IsDBNull(dr("Strength5")) Or dr("Strength5").ToString.Trim = "", "", "[" & dr("Strength5") & "]")
-                        mItemPackName = mItemPackName.Trim
+                        mContName = mContName.Trim
 
 
 
                         mJsonStr = mJsonStr & "{""itmCode"": """ & mItemC & """,""itmName"": """ & mTrimname & """,""pkName"": """ & mItemPic & """,""pkUnit"": """ & mUnit & """,""mfacCode"": """ & mCompCode & """,""mfacName"": """ & mCompName & """,""mfacGrpCode"": """ & mGrp & _
-                                              """,""mfacGrpName"": """ & mGroup & """,""activeFlag"":""" & mActiveFlag & """,""contCode"": """ & msubs & """,""contName"": """ & mItemPackName & """,""mrp"": """ & mMrp & """,""ptr"": """ & mSrate & _
-                                              """,""scheme"": """ & mSchemeParts & """,""balQty"": """ & mClqty & """,""createDate"": """ & mVDt & """,""lockFlag"": """ & mItemC3 & """,""taxRate"": """ & mVat & """,""qtyPerBox"": """ & mBoxC & _
-                                              """,""minSaleQty"": """ & mMinQty & """,""maxSaleQty"": """ & mMaxQty & """,""ldate"": """ & LDate & """,""dpcoFlag"": """ & mItemC2 & """,""rackCode"": """ & mLocation & """},"
+                                              """,""mfacGrpName"": """ & mGroup & """,""activeFlag"":""" & mActiveFlag & """,""contCode"": """ & msubs & """,""contName"": """ & mContName & """,""mrp"": """ & mMrp & """,""ptr"": """ & mSrate & _
+                                              """,""scheme"": """ & mSchemeParts & """,""balQty"": """ & mClqty & """,""createDate"": """ & mVDt & """,""lockFlag"": """ & mLockFlag & """,""taxRate"": """ & mVat & """,""qtyPerBox"": """ & mBoxC & _
+                                              """,""minSaleQty"": """ & mMinQty & """,""maxSaleQty"": """ & mMaxQty & """,""ldate"": """ & LDate & """,""dpcoFlag"": """ & mDpcoFlag & """,""rackCode"": """ & mLocation & """},"
 
                     End While
                     If mJsonStr <> "" Then
