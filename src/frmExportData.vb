@@ -263,24 +263,24 @@ Public Class frmExportData
         End If
     End Function
 
-    Private Delegate Sub SwitchDelegate(ByVal [bool] As Boolean, ByVal lMessage As String)
+    Private Delegate Sub SwitchDelegate(ByVal lConnected As Boolean, ByVal lMessage As String)
 
-    Protected Sub Switch(ByVal [bool] As Boolean, Optional ByVal lMessage As String = "")
+    Protected Sub Switch(ByVal lConnected As Boolean, Optional ByVal lMessage As String = "")
 
-        ' InvokeRequired required compares the thread ID of the
+        ' InvokeRequired compares the thread ID of the
         ' calling thread to the thread ID of the creating thread.
         ' If these threads are different, it returns true.
         If Me.lblGreen.InvokeRequired Then
-            Me.lblGreen.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            Me.lblGreen.Invoke(New SwitchDelegate(AddressOf Switch), lConnected, lMessage)
         End If
         If Me.lblRed.InvokeRequired Then
-            Me.lblRed.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            Me.lblRed.Invoke(New SwitchDelegate(AddressOf Switch), lConnected, lMessage)
         End If
         If Me.Label2.InvokeRequired Then
-            Me.Label2.Invoke(New SwitchDelegate(AddressOf Switch), [bool], lMessage)
+            Me.Label2.Invoke(New SwitchDelegate(AddressOf Switch), lConnected, lMessage)
         End If
 
-        If Not [bool] Then
+        If Not lConnected Then
             Me.lblRed.Visible = True
             Me.lblGreen.Visible = False
             Me.Label2.Text = lMessage
@@ -292,14 +292,14 @@ Public Class frmExportData
 
     End Sub
 
-    Public Delegate Sub ProgramStopDel([lMessage] As String)
+    Public Delegate Sub ProgramStopDel(lMessage As String)
 
     Public Sub ProgramStop(Optional ByVal lMessage As String = "")
         ' mError is set before anything else so that RunWorkerCompleted does not restart the
         ' timer.
         mError = True
         If Me.InvokeRequired Then
-            Me.Invoke(New ProgramStopDel(AddressOf ProgramStop), [lMessage])
+            Me.Invoke(New ProgramStopDel(AddressOf ProgramStop), lMessage)
         End If
         WindowState = FormWindowState.Normal
         Switch(False, lMessage)
