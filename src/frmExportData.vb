@@ -96,8 +96,7 @@ Public Class frmExportData
     Public Function methodRequestGet(ByVal url As String) As String
         Try
             Dim wclient As New WebClient()
-            Dim webString As String = wclient.DownloadString(url)
-            mStrResponse = webString
+            mStrResponse = wclient.DownloadString(url)
         Catch ex As WebException
 
         End Try
@@ -627,7 +626,7 @@ Public Class frmExportData
 
                         LDate = Format(Now.AddDays(-1), "yyyy-MM-dd HH:mm:ss")
                         mGrp = IIf(IsDBNull(dr("grpcode")), 0, dr("grpcode")).ToString.Trim
-                        mGroup = If(IsDBNull(dr("grpname")), "", NameFilter(CStr(dr("grpname"))).ToString.Trim)
+                        mGroup = If(IsDBNull(dr("grpname")), "", NameFilter(dr("grpname")))
                         msubs = IIf(IsDBNull(dr("Substitute")), "", dr("Substitute")).ToString.Trim
                         mLocation = IIf(IsDBNull(dr("rackCode")), "", dr("rackCode")).ToString.Trim
                         mDpcoFlag = "0"
@@ -637,19 +636,19 @@ Public Class frmExportData
                         ' "Paracetamol [500mg]+Caffeine [30mg]". Empty slots add only a space,
                         ' which the Trim below removes.
                         mContName = IIf(IsDBNull(dr("s1n")), "", dr("s1n")) & " " & IIf(IsDBNull(dr("Strength")) Or dr("Strength") = "", "", "[" & dr("Strength") & "]")
-                        mContName = IIf(mContName = "", "", mContName) & _
+                        mContName = mContName & _
                         IIf(IsDBNull(dr("s2n")) Or dr("s2n").ToString.Trim = "", "", "+" & dr("s2n")) & " " & _
                         IIf(IsDBNull(dr("Strength1")) Or dr("Strength1").ToString.Trim = "", "", "[" & dr("Strength1") & "]")
-                        mContName = IIf(mContName = "", "", mContName) & _
+                        mContName = mContName & _
                         IIf(IsDBNull(dr("s3n")) Or dr("s3n").ToString.Trim = "", "", "+" & dr("s3n")) & " " & _
                         IIf(IsDBNull(dr("Strength2")) Or dr("Strength2").ToString.Trim = "", "", "[" & dr("Strength2") & "]")
-                        mContName = IIf(mContName = "", "", mContName) & _
+                        mContName = mContName & _
                         IIf(IsDBNull(dr("s4n")) Or dr("s4n").ToString.Trim = "", "", "+" & dr("s4n")) & " " & _
                         IIf(IsDBNull(dr("Strength3")) Or dr("Strength3").ToString.Trim = "", "", "[" & dr("Strength3") & "]")
-                        mContName = IIf(mContName = "", "", mContName) & _
+                        mContName = mContName & _
                         IIf(IsDBNull(dr("s5n")) Or dr("s5n").ToString.Trim = "", "", "+" & dr("s5n")) & " " & _
                         IIf(IsDBNull(dr("Strength4")) Or dr("Strength4").ToString.Trim = "", "", "[" & dr("Strength4") & "]")
-                        mContName = IIf(mContName = "", "", mContName) & _
+                        mContName = mContName & _
                         IIf(IsDBNull(dr("s6n")) Or dr("s6n").ToString.Trim = "", "", "+" & dr("s6n")) & " " & _
                         IIf(IsDBNull(dr("Strength5")) Or dr("Strength5").ToString.Trim = "", "", "[" & dr("Strength5") & "]")
                         mContName = mContName.Trim
@@ -717,7 +716,6 @@ Public Class frmExportData
     ''' and of the JSON keys.
     ''' </summary>
     Private Sub CreateTable(ByVal lFlag As String)
-        mdt = Nothing
         mdt = New System.Data.DataTable()
         If lFlag = "Customer" Then
             mdt.Columns.Add(New DataColumn("code", GetType(String)))
@@ -982,9 +980,8 @@ Public Class frmExportData
         Dim serializer As New JavaScriptSerializer()
         Dim rows As Dictionary(Of String, Object)
         Dim retList As New List(Of Dictionary(Of String, Object))()
-        ' The string converts to an Integer limit of 50,000,000 characters. Serialize throws if
-        ' the page's JSON is longer.
-        serializer.MaxJsonLength = "50000000"
+        ' The limit is 50,000,000 characters. Serialize throws if the page's JSON is longer.
+        serializer.MaxJsonLength = 50000000
         For Each dr As DataRow In dt.Rows
             rows = New Dictionary(Of String, Object)()
             For Each col As DataColumn In dt.Columns
