@@ -1,5 +1,5 @@
 ''' <summary>
-''' The first start (#2): the dialog that Load shows until ServerDetail.txt exists, and Connect.
+''' The first start: the dialog that Load shows until ServerDetail.txt exists, and Connect.
 ''' </summary>
 Public Class StartTests
     <Fact>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The upload jobs (#5): the scheduled run and the two buttons, through both stand-ins.
+''' The upload jobs: the scheduled run and the two buttons, through both stand-ins.
 ''' </summary>
 Public Class UploadTests
     Private Const Company As String = "insert into company values (1,'Cipla',1)"

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The start-up checks and the window's jobs (#6). Closing kills the process of the program's
-''' name, so what closes the form runs in the program started as its own process.
+''' The start-up checks and the window's jobs. Closing kills the program's own process, so
+''' what closes the form runs in the program started as its own process.
 ''' </summary>
 Public Class WindowTests
     <Fact>
